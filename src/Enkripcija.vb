@@ -28,6 +28,7 @@ Public Class Enkripcija
 
     Public Sub New()
         _Pwd = New SecureString
+        _Salt = Encoding.UTF8.GetBytes("SALT_PLACEHOLDER")
 
         For Each c As Char In "PASSWORD_PLACEHOLDER"
             _Pwd.AppendChar(c)

@@ -76,10 +76,12 @@ Public Class Form1
                 Catch ex As WebException
                     WriteErr2Log(ex, False)
                 End Try
+                If webResp Is Nothing Then Exit Try
 
                 Dim readStream = New StreamReader(webResp.GetResponseStream())
                 Dim xmlReq = New XmlDocument()
                 xmlReq.LoadXml(readStream.ReadToEnd())
+                readStream.Close()
                 Dim retValue As Boolean = False
                 If [Boolean].TryParse(xmlReq.LastChild.InnerText, retValue) Then
                     If retValue = True Then
