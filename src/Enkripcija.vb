@@ -23,7 +23,7 @@ Public Class Enkripcija
     ''' Shared, so every instance uses one password and salt, and each constructor replaces them for
     ''' all existing instances.
     ''' </summary>
-    Private Shared _Salt As Byte() = Encoding.UTF8.GetBytes("SALT_PLACEHOLDER")
+    Private Shared _Salt As Byte() = Nothing
 
 
     Public Sub New()
