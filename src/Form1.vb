@@ -24,13 +24,13 @@ Public Class Form1
                 ShowInTaskbar = False
             End If
 
-            Dim stPath As String = String.Empty
+            Dim iniText As String = String.Empty
             Dim infFile As New FileInfo("C:\ProgramData\SoftCRMaS\SoftCRMData.ini")
             Dim webServiceServer = "http://www.updates.example/"
             If infFile.Exists = True Then
-                stPath = My.Computer.FileSystem.ReadAllText("C:\ProgramData\SoftCRMaS\SoftCRMData.ini", System.Text.Encoding.ASCII)
+                iniText = My.Computer.FileSystem.ReadAllText("C:\ProgramData\SoftCRMaS\SoftCRMData.ini", System.Text.Encoding.ASCII)
 
-                Dim pomList = stPath.Split({Chr(13), Chr(10)}, System.StringSplitOptions.RemoveEmptyEntries).ToList
+                Dim pomList = iniText.Split({Chr(13), Chr(10)}, System.StringSplitOptions.RemoveEmptyEntries).ToList
                 If pomList.Count > 1 Then
                     Dim pomSW = pomList(1).Split("="c)
                     If pomSW.Count > 1 Then
@@ -79,11 +79,11 @@ Public Class Form1
                 If webResp Is Nothing Then Exit Try
 
                 Dim readStream = New StreamReader(webResp.GetResponseStream())
-                Dim xmlReq = New XmlDocument()
-                xmlReq.LoadXml(readStream.ReadToEnd())
+                Dim xmlResp = New XmlDocument()
+                xmlResp.LoadXml(readStream.ReadToEnd())
                 readStream.Close()
                 Dim retValue As Boolean = False
-                If [Boolean].TryParse(xmlReq.LastChild.InnerText, retValue) Then
+                If [Boolean].TryParse(xmlResp.LastChild.InnerText, retValue) Then
                     If retValue = True Then
                         Dim softWasClosed = False
                         For Each item As Process In Process.GetProcessesByName("SoftCRMAs")
