@@ -30,7 +30,7 @@ Public Class Form1
             If infFile.Exists = True Then
                 iniText = My.Computer.FileSystem.ReadAllText("C:\ProgramData\SoftCRMaS\SoftCRMData.ini", System.Text.Encoding.ASCII)
 
-                Dim pomList = iniText.Split({Chr(13), Chr(10)}, System.StringSplitOptions.RemoveEmptyEntries).ToList
+                Dim pomList = iniText.Split({vbCr, vbLf}, System.StringSplitOptions.RemoveEmptyEntries).ToList
                 If pomList.Count > 1 Then
                     Dim pomSW = pomList(1).Split("="c)
                     If pomSW.Count > 1 Then
@@ -117,7 +117,7 @@ Public Class Form1
 
                 Dim fs = infFile.Create()
                 Dim contents = "[SoftCRMaS]" & vbCrLf
-                contents &= "WebServiceServer=" & webServiceServer & vbCrLf & Chr(13) & Chr(10)
+                contents &= "WebServiceServer=" & webServiceServer & vbCrLf & vbCrLf
                 Dim ascii As Byte() = System.Text.Encoding.ASCII.GetBytes(contents)
                 fs.Write(ascii, 0, ascii.Count())
                 fs.Close()
@@ -153,18 +153,18 @@ Public Class Form1
         Dim lineSt As String = vbNullString
         Dim vNow As DateTime = Now
         If myErr.InnerException Is Nothing Then
-            error_log = vNow.ToString("dd.MM.yyyy HH:mm") & " " & myErr.Message & "/" & myErr.Source & Chr(13) & Chr(10)
+            error_log = vNow.ToString("dd.MM.yyyy HH:mm") & " " & myErr.Message & "/" & myErr.Source & vbCrLf
         Else
-            error_log = vNow.ToString("dd.MM.yyyy HH:mm") & " " & myErr.InnerException.Message & Chr(13) & Chr(10)
+            error_log = vNow.ToString("dd.MM.yyyy HH:mm") & " " & myErr.InnerException.Message & vbCrLf
         End If
         If String.IsNullOrEmpty(myErr.StackTrace) Then
             errorSt = {String.Empty}
         Else
-            errorSt = myErr.StackTrace.Split(New Char() {Chr(13), Chr(10)})
+            errorSt = myErr.StackTrace.Split(New Char() {vbCr, vbLf})
         End If
 
         For Each lineSt In errorSt
-            error_log = error_log & vNow.ToString("dd.MM.yyyy HH:mm") & " Error " & lineSt.ToString.Replace(Chr(13), "").Trim & Chr(13) & Chr(10)
+            error_log = error_log & vNow.ToString("dd.MM.yyyy HH:mm") & " Error " & lineSt.ToString.Replace(vbCr, "").Trim & vbCrLf
         Next
         Dim dirLocAll As String = My.Computer.FileSystem.SpecialDirectories.AllUsersApplicationData
         If dirLocAll.Contains("\SoftCRMaS\") Then
