@@ -185,7 +185,7 @@ Public Class Enkripcija
         Dim cipherData As Byte()
         Dim c As Integer = Asc("A"c)
         Do
-            baseCharacterSet &= CChar(Chr(c))
+            baseCharacterSet &= Chr(c)
             If baseCharacterSet.Length Mod 4 = 0 Then cipherText = baseCharacterSet Else cipherText = (baseCharacterSet & "".PadLeft(4 - baseCharacterSet.Length Mod 4, "="c))
             cipherData = New Byte() {}
             Try

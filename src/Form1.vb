@@ -53,7 +53,7 @@ Public Class Form1
 
                 For Each product In ProductInstallation.AllProducts.Where(Function(installedProduct) installedProduct.ProductName = "SoftCRM")
                     buildVersion = product.ProductVersion.ToString
-                    buildID = product.ProductCode.ToString()
+                    buildID = product.ProductCode
 
                 Next
 
@@ -164,7 +164,7 @@ Public Class Form1
         End If
 
         For Each lineSt In errorSt
-            error_log = error_log & vNow.ToString("dd.MM.yyyy HH:mm") & " Error " & lineSt.ToString.Replace(vbCr, "").Trim & vbCrLf
+            error_log = error_log & vNow.ToString("dd.MM.yyyy HH:mm") & " Error " & lineSt.Replace(vbCr, "").Trim & vbCrLf
         Next
         Dim dirLocAll As String = My.Computer.FileSystem.SpecialDirectories.AllUsersApplicationData
         If dirLocAll.Contains("\SoftCRMaS\") Then
